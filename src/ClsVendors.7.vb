@@ -73,7 +73,7 @@ Partial Public Class ClsVendors
                 oDBFunctions.SQLQuery = strSQL.ToString
                 oDBFunctions.GetDataSet(DS1, cmd10)
 
-                If DS1.Tables(0).Rows.Count > 0 Then
+                If DS1.Tables(0).Rows.Count > 0 AndAlso Not IsDBNull(DS1.Tables(0).Rows(0).Item("MaxID")) Then
                     iNextSeqId = CType(DS1.Tables(0).Rows(0).Item("MaxID"), Long) + 1
                 Else
                     iNextSeqId = 1
