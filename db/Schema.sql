@@ -238,7 +238,7 @@ CREATE FUNCTION dbo.f_BinaryToBase64(bytea) RETURNS varchar LANGUAGE sql IMMUTAB
 -- is not exempt; otherwise 0, no date and false. No row for an unknown vendor.
 CREATE FUNCTION MRA_VendorLateFeeAmount(p_VendorId integer)
     RETURNS TABLE (LateFeeAmount numeric(19,4), LateFeeDate timestamp, ApplyLateFee boolean) LANGUAGE sql STABLE AS $$
-    SELECT CASE WHEN applies THEN amount ELSE 0 END,
+    SELECT CAST(CASE WHEN applies THEN amount ELSE 0 END AS numeric(19,4)),
            CASE WHEN applies THEN due END,
            applies AND localtimestamp >= due
     FROM (SELECT s.spm_bln_ApplyLateFee AND v.ven_cur_OnAccount < 0 AND NOT v.ven_bln_ExemptLateFee AS applies,
