@@ -12,7 +12,6 @@ Public Class clsDBFunctions
     Private Function OpenCommand(ByVal cmd As SqlCommand) As SqlCommand
         If cmd Is Nothing Then cmd = New SqlCommand
         cmd.CommandText = SQLQuery
-        cmd.Transaction = Nothing
         cmd.Connection = New SqlConnection(ConfigurationManager.ConnectionStrings("ConnectionString").ConnectionString)
         cmd.Connection.Open()
         Return cmd
