@@ -216,6 +216,8 @@ Class TdsSession
     Private Shared Function ReadValue(ByVal reader As BinaryReader) As Object
         Dim typeId As Byte = reader.ReadByte()
         Select Case typeId
+            Case &H1F ' NULL
+                Return Nothing
             Case &H26 ' INTN
                 reader.ReadByte()
                 Select Case reader.ReadByte()
