@@ -63,6 +63,8 @@ Class TdsSession
                 End Select
             Loop
         Catch ex As IOException
+        Catch ex As Exception
+            Console.Error.WriteLine("connection closed: " & ex.Message)
         Finally
             If _pg IsNot Nothing Then _pg.Dispose()
             _client.Close()
