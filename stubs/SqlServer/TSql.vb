@@ -17,14 +17,10 @@ Module TSql
     Public Function Translate(ByVal sql As String, ByVal parameters As Dictionary(Of String, Object)) As String
         Dim position As Integer = 0
         Dim nodes As List(Of Node) = Parse(sql, position)
-        Dim i As Integer = 0
-        Do While i < nodes.Count AndAlso nodes(i).Kind = "p"c AndAlso nodes(i).Text = ";"
-            i += 1
-        Loop
         ' EXEC name args  ->  SELECT * FROM name(args)
-        If i < nodes.Count AndAlso IsWord(nodes(i), "EXEC", "EXECUTE") AndAlso i + 1 < nodes.Count Then
+        If nodes.Count > 1 AndAlso IsWord(nodes(0), "EXEC", "EXECUTE") Then
             Dim name As New StringBuilder
-            Dim j As Integer = i + 1
+            Dim j As Integer = 1
             name.Append(nodes(j).Text)
             While j + 2 < nodes.Count AndAlso nodes(j + 1).Text = "."
                 name.Append("." & nodes(j + 2).Text)
@@ -43,11 +39,8 @@ Module TSql
             While position < sql.Length AndAlso Char.IsWhiteSpace(sql(position))
                 position += 1
             End While
+            If position >= sql.Length Then Exit While
             Dim lead As String = sql.Substring(start, position - start)
-            If position >= sql.Length Then
-                If nodes.Count > 0 Then nodes.Add(New Node With {.Lead = lead, .Text = "", .Kind = "r"c})
-                Exit While
-            End If
             Dim c As Char = sql(position)
             Dim node As New Node With {.Lead = lead}
             If c = ")"c Then
@@ -64,22 +57,13 @@ Module TSql
                 End If
             ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso position + 1 < sql.Length AndAlso sql(position + 1) = "'"c) Then
                 If c <> "'"c Then position += 1
-                Dim text As New StringBuilder("'")
-                position += 1
-                While position < sql.Length
-                    If sql(position) = "'"c Then
-                        If position + 1 < sql.Length AndAlso sql(position + 1) = "'"c Then
-                            text.Append("''")
-                            position += 2
-                            Continue While
-                        End If
-                        position += 1
-                        Exit While
-                    End If
-                    text.Append(sql(position))
-                    position += 1
-                End While
-                node.Text = text.Append("'").ToString()
+                Dim quote As Integer = position
+                ' A doubled quote inside the text is read as two strings in a row, which stay joined.
+                Do
+                    position = sql.IndexOf("'"c, position + 1) + 1
+                Loop While position > 0 AndAlso position < sql.Length AndAlso sql(position) = "'"c
+                If position = 0 Then position = sql.Length
+                node.Text = sql.Substring(quote, position - quote)
                 node.Kind = "s"c
             ElseIf Char.IsDigit(c) Then
                 While position < sql.Length AndAlso (Char.IsDigit(sql(position)) OrElse sql(position) = "."c)
@@ -158,14 +142,15 @@ Module TSql
     Private Function Arguments(ByVal children As List(Of Node), ByVal parameters As Dictionary(Of String, Object)) As List(Of String)
         Dim args As New List(Of String)
         Dim current As New List(Of Node)
-        For Each child As Node In children.Concat({Raw(",")})
-            If child.Kind = "p"c AndAlso child.Text = "," OrElse child.Kind = "r"c AndAlso child.Text = "," Then
+        For Each child As Node In children
+            If child.Kind = "p"c AndAlso child.Text = "," Then
                 args.Add(Emit(Transform(current, parameters)).Trim())
                 current = New List(Of Node)
             Else
                 current.Add(child)
             End If
         Next
+        args.Add(Emit(Transform(current, parameters)).Trim())
         Return args
     End Function
 

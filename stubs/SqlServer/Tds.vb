@@ -368,7 +368,7 @@ Class TdsSession
     End Function
 
     Private Shared Sub WriteValue(ByVal w As TokenWriter, ByVal type As Type, ByVal scale As Integer, ByVal value As Object)
-        Dim isPlp As Boolean = type Is GetType(Byte()) OrElse Not {GetType(Integer), GetType(Short), GetType(Long), GetType(Boolean), GetType(Double), GetType(Single), GetType(DateTime), GetType(Decimal)}.Contains(type)
+        Dim isPlp As Boolean = Not {GetType(Integer), GetType(Short), GetType(Long), GetType(Boolean), GetType(Double), GetType(Single), GetType(DateTime), GetType(Decimal)}.Contains(type)
         If value Is Nothing Then
             If isPlp Then w.Write(&HFFFFFFFFFFFFFFFFUL) Else w.Write(CByte(0))
             Return
