@@ -87,7 +87,7 @@ Partial Public Class ClsVendors
                             cmd.CommandText = sbEXPRESULT.ToString
                             objDA.GetDataSet(ds, cmd)
                             If ds.Tables(0).Rows.Count > 0 Then
-                                strCheckinDetails = strCheckinDetails + FormatCurrency(CDbl(ds.Tables(0).Rows(0).Item(0).ToString) * (-1), 2, TriState.UseDefault, TriState.True, TriState.True) + ":"
+                                strCheckinDetails = strCheckinDetails + FormatCurrency(0 - CDbl(ds.Tables(0).Rows(0).Item(0).ToString), 2, TriState.UseDefault, TriState.True, TriState.True) + ":"
                             End If
                             strCheckinDetails = strCheckinDetails + "" + CStr(strVenId) + "---"
                             CheckInDt = Date.Now.Date.ToString("MM/dd/yyyy")
@@ -224,7 +224,7 @@ Partial Public Class ClsVendors
                                     cmd.CommandText = sbEXPRESULT.ToString
                                     objDA.GetDataSet(ds, cmd)
                                     If ds.Tables(0).Rows.Count > 0 Then
-                                        strCheckinDetails = strCheckinDetails + FormatCurrency(CDbl(ds.Tables(0).Rows(0).Item(0).ToString) * (-1), 2, TriState.UseDefault, TriState.True, TriState.True) + ":"
+                                        strCheckinDetails = strCheckinDetails + FormatCurrency(0 - CDbl(ds.Tables(0).Rows(0).Item(0).ToString), 2, TriState.UseDefault, TriState.True, TriState.True) + ":"
                                     End If
                                     strVenId = ClsGeneral.ValidateVendorID(strVenNo)
                                     If strVenId = "False" Or strVenId = String.Empty Then
@@ -285,8 +285,8 @@ Partial Public Class ClsVendors
                                         objDA.SQLQuery = sbEXPRESULT.ToString
                                         cmd.CommandText = sbEXPRESULT.ToString
                                         objDA.GetDataSet(dsvendorOnAcc, cmd)
-                                        If ds.Tables(0).Rows.Count > 0 Then
-                                            strCheckinDetails = strCheckinDetails + FormatCurrency(CDbl(dsvendorOnAcc.Tables(0).Rows(0).Item(0).ToString) * (-1), 2, TriState.UseDefault, TriState.True, TriState.True) + ":"
+                                        If dsvendorOnAcc.Tables(0).Rows.Count > 0 Then
+                                            strCheckinDetails = strCheckinDetails + FormatCurrency(0 - CDbl(dsvendorOnAcc.Tables(0).Rows(0).Item(0).ToString), 2, TriState.UseDefault, TriState.True, TriState.True) + ":"
                                         End If
                                         strVenId = ClsGeneral.ValidateVendorID(strVenNo)
                                         If strVenId = "False" Or strVenId = String.Empty Then

@@ -123,9 +123,9 @@ Partial Public Class ClsVendors
                         If dtstTemp.Tables(0).Rows.Count > 0 Then
                             ' The stored balance is negated before formatting, with parentheses
                             ' for negatives. Under a US culture a stored 25 shows as ($25.00) and
-                            ' a stored -40 as $40.00. An empty balance cannot be multiplied and
+                            ' a stored -40 as $40.00. An empty balance cannot be negated and
                             ' ends in "Try Again".
-                            BoothStatus = BoothStatus & FormatCurrency(dtstTemp.Tables(0).Rows(0).Item(0).ToString() * -1, 2, , TriState.True, TriState.True) & ":"
+                            BoothStatus = BoothStatus & FormatCurrency(0 - dtstTemp.Tables(0).Rows(0).Item(0).ToString(), 2, , TriState.True, TriState.True) & ":"
 
                         End If
                         BoothStatus = BoothStatus & vName & "---"
@@ -369,7 +369,7 @@ Partial Public Class ClsVendors
                             cmdTemp.CommandText = sSQL.ToString()
                             objDBNew.GetDataSet(dtstTemp, cmdTemp)
                             If dtstTemp.Tables(0).Rows.Count > 0 Then
-                                BoothStatus = BoothStatus & FormatCurrency(dtstTemp.Tables(0).Rows(0).Item(0).ToString() * -1, 2, , TriState.True, TriState.True) & ":"
+                                BoothStatus = BoothStatus & FormatCurrency(0 - dtstTemp.Tables(0).Rows(0).Item(0).ToString(), 2, , TriState.True, TriState.True) & ":"
 
                             End If
 

@@ -43,8 +43,8 @@ Partial Public Class ClsVendors
             boolMonthly = OrdersData.Tables(0).Rows(0).Item(1)
             ' Builds the market days as Weekday numbers with Sunday as 1. Every day but Saturday
             ' adds a trailing comma, so Tuesday and Saturday give "3,7" while Monday and Wednesday
-            ' give "2,4,". The same string is used for the InStr test and inside an SQL IN list
-            ' below.
+            ' give "2,4,". The same string is used for the InStr test and, without its trailing
+            ' comma, inside an SQL IN list below.
             daystring = IIf(OrdersData.Tables(0).Rows(0).Item(2), 1 & ",", "") &
                         IIf(OrdersData.Tables(0).Rows(0).Item(3), 2 & ",", "") &
                         IIf(OrdersData.Tables(0).Rows(0).Item(4), 3 & ",", "") &
@@ -242,7 +242,7 @@ Partial Public Class ClsVendors
                         DateAdd("d", -Weekday(startDay, IIf(intWeekEndDay = 7, 1, 2)) + 1, startDay)), "yyyyMM") & "'" & strWeeklyReservations & ") and cwr_txt_BoothNumber not in " &
                         "(select drn_txt_BoothNumber FROM Dailyrentals WHERE drn_txt_BoothNumber=CW.cwr_txt_BoothNUmber AND drn_num_deletionlog=0 and drn_dtm_Rentalday>=dateadd(WW,1,CW.cwr_dtm_rentalWeekday)" &
                         " and drn_dtm_rentalDay <='" & Format(DateAdd("d", -Weekday(startDay, IIf(intWeekEndDay = 7, 1, 2)) + 7, startDay), DaysQ) & "' and drn_bln_CloseOut='False'" &
-                        " AND dbo.weekday(drn_dtm_Rentalday,1) in (" & daystring & "))" &
+                        " AND dbo.weekday(drn_dtm_Rentalday,1) in (" & daystring.TrimEnd(","c) & "))" &
                         " and cwr_txt_BoothNumber NOT IN " &
                         " (SELECT cmr_txt_boothNumber FROM CombinedMonthlyrentals WHERE cmr_bln_Deleted='False' and cmr_txt_rentalyearmonth>=Left(Convert(Varchar,dateadd(WW,1,CW.cwr_dtm_rentalWeekday),112),6)" &
                         " and cmr_txt_rentalyearMonth<='" & Format(DateAdd("d", i, DateAdd("d", -Weekday(startDay, IIf(intWeekEndDay = 7, 1, 2)) + 1, startDay)),

@@ -319,7 +319,7 @@ Public Partial Class ClsVendors
                         DbFunctions.GetDataSet(DsObj, SqlCmd)
 
                         If DsObj.Tables(0).Rows.Count > 0 Then
-                            strReturn = strReturn & FormatCurrency((CDbl(DsObj.Tables(0).Rows(0)(0).ToString * -1)), 2, TriState.UseDefault, True, True) & ":"
+                            strReturn = strReturn & FormatCurrency((CDbl(0 - DsObj.Tables(0).Rows(0)(0).ToString)), 2, TriState.UseDefault, True, True) & ":"
                         End If
 
                         strReturn = strReturn & VendorID & "---"
@@ -414,7 +414,7 @@ Public Partial Class ClsVendors
                             DbFunctions.GetDataSet(DsObj, SqlCmd)
 
                             If DsObj.Tables(0).Rows.Count > 0 Then
-                                strReturn = strReturn & FormatCurrency((CDbl(DsObj.Tables(0).Rows(0)(0).ToString * -1)), 2, TriState.UseDefault, True, True) & ":"
+                                strReturn = strReturn & FormatCurrency((CDbl(0 - DsObj.Tables(0).Rows(0)(0).ToString)), 2, TriState.UseDefault, True, True) & ":"
                             End If
 
                             VendorID = clsGeneral.ValidateVendorID(VendorID)

@@ -82,6 +82,30 @@ Public Class CheckInTests
     End Sub
 
     <Fact>
+    Public Sub CheckIn_ShowsAZeroBalanceWithoutParentheses()
+        Dim checkIns As Func(Of String, String, String)() = {AddressOf ClsVendors.GetCheckInDetails, AddressOf ClsVendors.GetCheckInDetails_Belvilio, AddressOf ClsVendors.GetCheckInDetails_Symeto}
+        Market(2, "Market", maxReservedWeeks:=3)
+        Booths()
+        Exec("UPDATE Vendors SET ven_cur_OnAccount = 0")
+        Booth("A1", 1, 2)
+        WeeklyRental("W1", 14)
+        For Each checkInDetails As Func(Of String, String, String) In checkIns
+            Assert.StartsWith("$0.00:Smith---", checkInDetails("5", "1"))
+            Assert.StartsWith("$0.00:Smith---", checkInDetails("A1", "2"))
+        Next
+        Assert.StartsWith("$0.00:Smith---W1:", ClsVendors.GetCheckInDetails_Belvilio("W1", "2"))
+    End Sub
+
+    <Fact>
+    Public Sub Belvilio_WeeklyReservationOfAnUnknownVendor()
+        Market(1, "Market", maxReservedWeeks:=3)
+        Booths()
+        WeeklyRental("W1", 14)
+        Exec("DELETE FROM Vendors")
+        Assert.Equal("Invaild Vendor Id", ClsVendors.GetCheckInDetails_Belvilio("W1", "2"))
+    End Sub
+
+    <Fact>
     Public Sub Symeto_ChargesVenuesTwoSevenAndTwelve()
         Market(2, "Market", maxReservedWeeks:=3)
         Booths()
@@ -123,6 +147,13 @@ Public Class CheckInTests
             booths.Add(row(0) & ":" & row(1))
         Next
         Assert.Equal(New String() {"W1:5"}, booths)
+    End Sub
+
+    <Fact>
+    Public Sub ReservedBooths_Belvilio_WhenSaturdayIsNotAMarketDay()
+        Market(1, "Market", maxReservedWeeks:=3, maxBookingWeeks:=1, closedDay:="Saturday")
+        WeeklyRental("W1", 14)
+        Assert.Equal("W1", Query(ClsVendors.getReservedBooths_Belvilio()).Rows(0)(0).ToString())
     End Sub
 
 End Class
