@@ -4,6 +4,9 @@ Imports Xunit
 Public Class CheckInTests
     Inherits DbTest
 
+    ''' <summary>The three check-ins, which answer alike where they share a rule.</summary>
+    Private Shared ReadOnly CheckIns As Func(Of String, String, String)() = {AddressOf ClsVendors.GetCheckInDetails, AddressOf ClsVendors.GetCheckInDetails_Belvilio, AddressOf ClsVendors.GetCheckInDetails_Symeto}
+
     ''' <summary>Vendor 5 with a balance of 25, the rental types, a booked and a reserved-only receipt, and today's charges.</summary>
     Private Shared Sub Booths()
         Vendor(5, "Smith", 25)
@@ -48,10 +51,9 @@ Public Class CheckInTests
 
     <Fact>
     Public Sub CheckIn_AnswersWhenThereIsNothingToList()
-        Dim checkIns As Func(Of String, String, String)() = {AddressOf ClsVendors.GetCheckInDetails, AddressOf ClsVendors.GetCheckInDetails_Belvilio, AddressOf ClsVendors.GetCheckInDetails_Symeto}
         Market(2, "Market")
         Booths()
-        For Each checkInDetails As Func(Of String, String, String) In checkIns
+        For Each checkInDetails As Func(Of String, String, String) In CheckIns
             Assert.Equal("Invaild Vendor Id", checkInDetails("99", "1"))
             Assert.Equal("No Booths Booked", checkInDetails("5", "1"))
         Next
@@ -59,7 +61,7 @@ Public Class CheckInTests
         Assert.Equal("No Booths Booked", ClsVendors.GetCheckInDetails_Belvilio("Z9", "2"))
         Assert.Equal("Booth Not Booked For Today", ClsVendors.GetCheckInDetails_Symeto("Z9", "2"))
         Market(2, "Market", closedDay:=Today.DayOfWeek.ToString())
-        For Each checkInDetails As Func(Of String, String, String) In checkIns
+        For Each checkInDetails As Func(Of String, String, String) In CheckIns
             Assert.Equal("Today is not a Market Day", checkInDetails("5", "1"))
         Next
     End Sub
@@ -83,13 +85,12 @@ Public Class CheckInTests
 
     <Fact>
     Public Sub CheckIn_ShowsAZeroBalanceWithoutParentheses()
-        Dim checkIns As Func(Of String, String, String)() = {AddressOf ClsVendors.GetCheckInDetails, AddressOf ClsVendors.GetCheckInDetails_Belvilio, AddressOf ClsVendors.GetCheckInDetails_Symeto}
         Market(2, "Market", maxReservedWeeks:=3)
         Booths()
         Exec("UPDATE Vendors SET ven_cur_OnAccount = 0")
         Booth("A1", 1, 2)
         WeeklyRental("W1", 14)
-        For Each checkInDetails As Func(Of String, String, String) In checkIns
+        For Each checkInDetails As Func(Of String, String, String) In CheckIns
             Assert.StartsWith("$0.00:Smith---", checkInDetails("5", "1"))
             Assert.StartsWith("$0.00:Smith---", checkInDetails("A1", "2"))
         Next
