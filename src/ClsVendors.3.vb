@@ -180,6 +180,8 @@ Partial Public Class ClsVendors
                         If Mkt_VenueId.Equals("2") Or Mkt_VenueId.Equals("7") Or Mkt_VenueId.Equals("12") Then
                             sSQL.Append(" , ISNULL(WeeklyRentalCharges.awrc_cur_" & TmpCurMthName & TmpNxtWeekday & "Charge, '0.00') ")
                             sSQL.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & TmpCurMthName & TmpNxtWeekday & "Charge, '0.00') ")
+                        Else
+                            sSQL.Append(" , 0.00, 0.00 ")
                         End If
 
                         sSQL.Append(" FROM BoothRentalDates ")

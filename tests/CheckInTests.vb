@@ -120,6 +120,16 @@ Public Class CheckInTests
     End Sub
 
     <Fact>
+    Public Sub Symeto_ListsBoothsWithoutChargesInOtherVenues()
+        Market(1, "Market", maxReservedWeeks:=3)
+        Booths()
+        Booth("A1", 1, 2)
+        Booth("R1", 1, 1)
+        WeeklyRental("W1", 14)
+        Assert.Equal("($25.00):Smith---A1: 10x10: Weekly;W1: 10x10: Weekly;R1: 10x10: Weekly;", ClsVendors.GetCheckInDetails_Symeto("5", "1"))
+    End Sub
+
+    <Fact>
     Public Sub Symeto_MonthEndDateDecidesTheReservedMonth()
         Market(2, "Market", maxReservedMonths:=2)
         Exec("UPDATE Sysparms SET spm_bln_MonthlyBookingEndDate = 1")
