@@ -309,9 +309,8 @@ Public Class ClsVendorNotes
             End If
 
         Catch ex As Exception
-            ' On failure the function returns whatever was built so far, which is an empty string
-            ' if it failed before the first row.
-            strRecord = CStr(0)
+            ' On failure the function returns "0".
+            GetVendorNotes = CStr(0)
 
         End Try
         GetVendorNotes = GetVendorNotes

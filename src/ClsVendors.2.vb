@@ -172,7 +172,7 @@ Partial Public Class ClsVendors
                                     strRCharge = FormatCurrency(ds.Tables(0).Rows(i).Item(4).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                                     If strMarketName.Contains("Coliseum") Then
                                         If strRemarks.Equals("Monthly") Then
-                                            strRentalCharge = FormatCurrency(ds.Tables(0).Rows(i).Item(3).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
+                                            strRentalCharge = FormatCurrency(ds.Tables(0).Rows(i).Item(4).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                                         ElseIf strRemarks.Equals("Weekly") Then
                                             strRentalCharge = FormatCurrency(ds.Tables(0).Rows(i).Item(4).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
                                         Else

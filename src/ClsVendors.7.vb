@@ -45,6 +45,8 @@ Partial Public Class ClsVendors
         Dim trans As SqlClient.SqlTransaction
         trans = connection.BeginTransaction
         SQLCommand1.Transaction = trans
+        cmd10.Connection = connection
+        cmd10.Transaction = trans
 
         Try
             'Sanitization
@@ -63,12 +65,12 @@ Partial Public Class ClsVendors
                 Vendor_email = Vendor_email.Trim().Replace("'", "''")
             End If
             Dim stateSplit() As String = Vendor_State.Split(",")
-            Dim productSplit() As String = ProductString.Split("Ÿ")
+            Dim productSplit() As String = ProductString.Split(New Char() {"Ÿ"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim primarySplit() As String = Primary.Split(":")
             If Vendor_ID = "" Or Vendor_ID = "0" Then
                 strSQL.Clear()
                 strSQL.Append(" select max(ven_seq_VendorId) as MaxID ")
-                strSQL.Append(" FROM Vendors ")
+                strSQL.Append(" FROM Vendors WITH (UPDLOCK, HOLDLOCK) ")
 
                 oDBFunctions.SQLQuery = strSQL.ToString
                 oDBFunctions.GetDataSet(DS1, cmd10)
@@ -179,7 +181,7 @@ Partial Public Class ClsVendors
             oDBFunctions.ExecuteQuery(cmd10)
 
             For iCol = 0 To productSplit.Count - 1
-                Dim productCat() As String = productSplit(iCol).Split(":")
+                Dim productCat() As String = (productSplit(iCol) & ":").Split(":")
                 strSQL.Clear()
                 strSQL.Append(" select prd_txt_ProductDescr,prd_num_CategoryId ")
                 strSQL.Append(" FROM Products ")
@@ -244,7 +246,7 @@ Partial Public Class ClsVendors
                         Dim sSql As String = " INSERT INTO VendorDiscountPlans (vpl_num_VendorId,vpl_num_PlanId) " & _
                             " VALUES (" & CLng(txtVendorId) & ",'" & DS1.Tables(0).Rows(iRow).Item(0) & "')"
                         oDBFunctions.SQLQuery = sSql
-                        oDBFunctions.ExecuteQuery(Nothing)
+                        oDBFunctions.ExecuteQuery(cmd10)
                     Next
                 End If
 

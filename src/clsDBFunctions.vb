@@ -3,7 +3,8 @@ Imports System.Configuration
 
 ''' <summary>
 ''' Runs SQLQuery on a connection of its own, made from the connection string "ConnectionString".
-''' The command handed in only brings its parameters; errors reach the caller.
+''' The command handed in only brings its parameters, unless it is in a transaction: then it
+''' runs on the transaction's connection, which its owner closes. Errors reach the caller.
 ''' </summary>
 Public Class clsDBFunctions
 
@@ -12,6 +13,7 @@ Public Class clsDBFunctions
     Private Function OpenCommand(ByVal cmd As SqlCommand) As SqlCommand
         If cmd Is Nothing Then cmd = New SqlCommand
         cmd.CommandText = SQLQuery
+        If cmd.Transaction IsNot Nothing Then Return cmd
         cmd.Connection = New SqlConnection(ConfigurationManager.ConnectionStrings("ConnectionString").ConnectionString)
         cmd.Connection.Open()
         Return cmd
@@ -24,7 +26,7 @@ Public Class clsDBFunctions
             Dim objAdapter As New SqlDataAdapter(cmd)
             objAdapter.Fill(ds)
         Finally
-            cmd.Connection.Close()
+            If cmd.Transaction Is Nothing Then cmd.Connection.Close()
         End Try
     End Sub
 
@@ -33,7 +35,7 @@ Public Class clsDBFunctions
         Try
             cmd.ExecuteNonQuery()
         Finally
-            cmd.Connection.Close()
+            If cmd.Transaction Is Nothing Then cmd.Connection.Close()
         End Try
     End Sub
 
@@ -45,7 +47,7 @@ Public Class clsDBFunctions
             If IsDBNull(objValue) Then Return Nothing
             Return objValue
         Finally
-            cmd.Connection.Close()
+            If cmd.Transaction Is Nothing Then cmd.Connection.Close()
         End Try
     End Function
 

@@ -41,7 +41,7 @@ Partial Public Class ClsVendors
                     If objDataSet.Tables(0).Rows(0).Item("med_dtm_MonthEndDate") >= p_dtRentalDate Then
                         ' On or before the previous month's closing, the date counts toward the
                         ' previous month.
-                        dtApplicableRentalMonthDate = CDate(Format(DateAdd("m", -1, p_dtRentalDate), "MM/dd/yyyy"))
+                        dtApplicableRentalMonthDate = DateAdd("m", -1, p_dtRentalDate)
                     End If
                 Else
                     ' The previous month's closing has passed, so the current month's row decides.

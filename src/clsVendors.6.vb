@@ -301,9 +301,9 @@ Partial Public Class ClsVendors
             _ObjSQL.Clear()
             _ObjSQL.Append(" select ven_txt_VendorName, isnull(ven_txt_Address1,'') as ven_txt_Address1, isnull(ven_txt_ZipCode,'') as ven_txt_ZipCode, isnull(zip_txt_City,'') as zip_txt_City,  ")
             ' Because of the left join, a vendor whose zip code is not in Zipcode still returns a
-            ' row, with city and state as empty strings. In SQL Server, isnull of a null datetime
-            ' with '' gives the default date 1900-01-01, not an empty text.
-            _ObjSQL.Append(" isnull(zip_txt_StateCode,'') as zip_txt_StateCode, isnull(zip_txt_State,'') as zip_txt_State, isnull(ven_txt_TelePhone,'') as ven_txt_TelePhone, isnull(ven_txt_CellPhone,'') as ven_txt_CellPhone, isnull(ven_txt_DriverLicenseNo,'') as ven_txt_DriverLicenseNo, isnull(ven_dtm_DriverLicenseExpiryDate,'') as ven_dtm_DriverLicenseExpiryDate  ")
+            ' row, with city and state as empty strings. A NULL licence expiry date adds nothing
+            ' to the result.
+            _ObjSQL.Append(" isnull(zip_txt_StateCode,'') as zip_txt_StateCode, isnull(zip_txt_State,'') as zip_txt_State, isnull(ven_txt_TelePhone,'') as ven_txt_TelePhone, isnull(ven_txt_CellPhone,'') as ven_txt_CellPhone, isnull(ven_txt_DriverLicenseNo,'') as ven_txt_DriverLicenseNo, ven_dtm_DriverLicenseExpiryDate  ")
             ' The email column is selected only for market "55". The row read below and the extra
             ' trailing "À" section must use the same check, or the column lookup fails.
             If strMarketId.Equals("55") Then

@@ -77,6 +77,9 @@ Public Class CheckInTests
         Assert.Equal("($25.00):Smith---B1: 10x10: Monthly: B: $0.00;W1: 10x10: Weekly: R: $15.00;R1: 10x10: Weekly: RO: $15.00;",
                      ClsVendors.GetCheckInDetails_Belvilio("5", "1"))
         Assert.Equal("($25.00):Smith---W1: 10x10: Weekly:  R: $15.00;", ClsVendors.GetCheckInDetails_Belvilio("W1", "2"))
+        Market(1, "Coliseum", maxReservedWeeks:=3)
+        Assert.Equal("($25.00):Smith---B1: 10x10: Monthly: $0.00;W1: 10x10: Weekly: $15.00;R1: 10x10: Weekly: $15.00;---$30.00",
+                     ClsVendors.GetCheckInDetails_Belvilio("5", "1"))
         CheckIn("R1")
         CheckIn("B1")
         CheckIn("W1")

@@ -4,9 +4,10 @@ Imports Xunit
 Public Class VendorFormTests
     Inherits DbTest
 
-    Private Shared Function Save(ByVal id As String, ByVal name As String, ByVal city As String, ByVal state As String, Optional ByVal email As String = "") As String
+    Private Shared Function Save(ByVal id As String, ByVal name As String, ByVal city As String, ByVal state As String, Optional ByVal email As String = "",
+                                 Optional ByVal products As String = "Apples:FruitŸPears:Fruit") As String
         Return ClsVendors.SaveVendorDetails(id, name, "12 Main St", city, state, "62701", "555-0100", "555-0101", "D123", "12/31/2027",
-                                            "Apples:FruitŸPears:Fruit", "Pears:Fruit", email)
+                                            products, "Pears:Fruit", email)
     End Function
 
     Private Shared Sub Categories()
@@ -20,6 +21,8 @@ Public Class VendorFormTests
         Assert.Equal("SmithÀ12 Main StÀ62701ÀSpringfieldÀIL,IllinoisÀ555-0100À555-0101ÀD123À12/31/2027À Apples              : FruitŸ Pears               : FruitÀPears",
                      ClsVendors.GetVendorDetails("1"))
         Assert.Equal("Details Not Found", ClsVendors.GetVendorDetails("2"))
+        Vendor(7, "Jones")
+        Assert.Equal("JonesÀÀÀÀÀÀÀÀÀÀ", ClsVendors.GetVendorDetails("7"))
     End Sub
 
     <Fact>
@@ -30,6 +33,9 @@ Public Class VendorFormTests
         Assert.StartsWith("Smith JrÀ12 Main StÀ62701ÀChicagoÀIL,Ill.À", ClsVendors.GetVendorDetails("1"))
         Assert.Equal("Saved:40", Save("40", "Jones", "Chicago", "IL,Ill."))
         Assert.Equal("1 : Smith Jr;40 : Jones;", ClsVendors.LoadAllVendors("1"))
+        Assert.Equal("Saved:41", Save("41", "Brown", "Chicago", "IL,Ill.", products:=""))
+        Assert.Equal("Saved:42", Save("42", "Green", "Chicago", "IL,Ill.", products:="Plums"))
+        Assert.Equal(1, Query("SELECT vpr_num_ProductId FROM VendorProducts WHERE vpr_num_VendorId = 42").Rows.Count)
     End Sub
 
     <Fact>
@@ -44,6 +50,7 @@ Public Class VendorFormTests
         Assert.Equal("Saved:2", Save("0", "Jones", "Springfield", "IL,Illinois", " jones@example.com "))
         Assert.EndsWith("ÀPearsÀjones@example.com", ClsVendors.GetVendorDetails("2"))
         Assert.Equal("Failed", Save("0", "Brown", "Springfield", "IL"))
+        Assert.Equal("1 : Smith;2 : Jones;", ClsVendors.LoadAllVendors("1"))
     End Sub
 
     <Fact>

@@ -9,9 +9,6 @@ SET DateStyle = 'ISO, MDY';
 CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql STABLE AS 'SELECT localtimestamp(3)';
 
 CREATE FUNCTION isnull(anyelement, anyelement) RETURNS anyelement LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2)';
--- ISNULL(datetime, '') gives 1900-01-01, the date that '' converts to.
-CREATE FUNCTION isnull(timestamp, text) RETURNS timestamp LANGUAGE sql STABLE
-    AS $$SELECT coalesce($1, CASE WHEN $2 = '' THEN timestamp '1900-01-01' ELSE $2::timestamp END)$$;
 
 -- CONVERT(varchar(n), expr, style) with the styles 101 mm/dd/yyyy, 112 yyyymmdd, 121 yyyy-mm-dd hh:mi:ss.mmm.
 CREATE FUNCTION tsql_varchar(timestamp, integer, integer) RETURNS text LANGUAGE sql STABLE

@@ -29,7 +29,15 @@ Module TSql
             Dim args As List(Of Node) = nodes.GetRange(j + 1, nodes.Count - j - 1)
             nodes = New List(Of Node) From {Raw("SELECT * FROM " & name.ToString() & "(" & Emit(Transform(args, parameters)).Trim() & ")")}
         End If
-        Return Emit(Transform(nodes, parameters))
+        ' table WITH (UPDLOCK, HOLDLOCK)  ->  the table locked against other writers until the transaction ends
+        Dim locks As String = ""
+        For i As Integer = nodes.Count - 2 To 1 Step -1
+            If IsWord(nodes(i), "WITH") AndAlso nodes(i + 1).Kind = "g"c AndAlso nodes(i + 1).Children.Exists(Function(n) IsWord(n, "UPDLOCK", "HOLDLOCK")) Then
+                locks &= "LOCK TABLE " & nodes(i - 1).Text & " IN SHARE ROW EXCLUSIVE MODE; "
+                nodes.RemoveRange(i, 2)
+            End If
+        Next
+        Return locks & Emit(Transform(nodes, parameters))
     End Function
 
     Private Function Parse(ByVal sql As String, ByRef position As Integer) As List(Of Node)
