@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>The vendor form, products and late fees of clsVendors.6.vb and ClsVendors.7.vb.</summary>
+''' <summary>The vendor form, products and late fees of ClsVendors.VendorDetails.vb and ClsVendors.SaveVendorDetails.vb.</summary>
 Public Class VendorFormTests
     Inherits DbTest
 
