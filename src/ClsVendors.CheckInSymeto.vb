@@ -25,7 +25,7 @@ Partial Public Class ClsVendors
         Dim cmdTemp As New SqlCommand
         Dim ctrVal As Integer = 0
         Dim sSQL As New System.Text.StringBuilder
-        Dim BoothStatus As String = String.Empty
+        Dim strCheckinDetails As String = String.Empty
         Dim vNum As String = String.Empty
         Dim vName As String = String.Empty
         Dim bNum As String = String.Empty
@@ -125,10 +125,10 @@ Partial Public Class ClsVendors
                             ' for negatives. Under a US culture a stored 25 shows as ($25.00) and
                             ' a stored -40 as $40.00. An empty balance cannot be negated and
                             ' ends in "Try Again".
-                            BoothStatus = BoothStatus & FormatCurrency(0 - dtstTemp.Tables(0).Rows(0).Item(0).ToString(), 2, , TriState.True, TriState.True) & ":"
+                            strCheckinDetails = strCheckinDetails & FormatCurrency(0 - dtstTemp.Tables(0).Rows(0).Item(0).ToString(), 2, , TriState.True, TriState.True) & ":"
 
                         End If
-                        BoothStatus = BoothStatus & vName & "---"
+                        strCheckinDetails = strCheckinDetails & vName & "---"
                         ' Spliced into the SQL as a literal, so it must keep the mm/dd/yyyy layout
                         ' that CONVERT style 101 produces.
                         TmpMyear = DateTime.Now.Date.ToString("MM/dd/yyyy")
@@ -136,22 +136,22 @@ Partial Public Class ClsVendors
                         ' is 1, otherwise Sunday. On a Wednesday, Weekday with a Monday start
                         ' gives 3, so 2 days are subtracted; with a Sunday start it gives 4, so 3
                         ' days are subtracted.
-                        TmpBdate = DateAdd(DateInterval.Day, -Weekday(DateTime.Now, IIf(WeekEndDay = 1, 2, 1)) + 1, DateTime.Now)
+                        TmpBdate = DateAdd(DateInterval.Day, -Weekday(DateTime.Now, IIf(WeekEndDay = 1, FirstDayOfWeek.Monday, FirstDayOfWeek.Sunday)) + 1, DateTime.Now)
                         TmpHdate = TmpBdate.ToString("MM/dd/yyyy")
                         ' Uses Sunday = 1 numbering. It is matched against SQL DatePart(dw) and
                         ' used to name weekday flag columns such as mrn_bln_Friday.
-                        Dim bUni = Weekday(DateTime.Now)
+                        Dim intWeekday = Weekday(DateTime.Now)
                         Dim sbDailyRntls As New System.Text.StringBuilder
                         Dim sbRsrvdOnly As New System.Text.StringBuilder
 
                         sbDailyRntls.Clear()
                         sbDailyRntls.Append(" SELECT BoothRentalDates.brd_txt_BoothNumber, BoothRentalDates.brd_txt_BoothType, RentalType.ren_txt_Description,'RO' as BoothStatus   ")
                         Dim TmpCurMthName As String = Today().ToString("MMM")
-                        Dim TmpNxtWeekday As String = Today().ToString("ddd")
+                        Dim TmpCurDayName As String = Today().ToString("ddd")
                         ' The charge column name joins the month and day abbreviations, e.g.
                         ' wrc_cur_MarFriCharge on a Friday in March. The abbreviations follow the
                         ' thread culture, so the culture decides which column name is built.
-                        sbDailyRntls.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & TmpCurMthName & TmpNxtWeekday & "Charge, '0.00') as WeekRentalCharge ")
+                        sbDailyRntls.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & TmpCurMthName & TmpCurDayName & "Charge, '0.00') as WeekRentalCharge ")
                         ' The literal ",    0.00", four spaces included, is the exact text that
                         ' sbRsrvdOnly.Replace removes further down. If its spacing changes, the
                         ' subquery keeps an extra column.
@@ -178,8 +178,8 @@ Partial Public Class ClsVendors
                         ' For venues 2, 7 and 12, column 4 takes the awrc_ charge and column 5 the
                         ' wrc_ charge. Both become 0.00 when the charge is NULL.
                         If Mkt_VenueId.Equals("2") Or Mkt_VenueId.Equals("7") Or Mkt_VenueId.Equals("12") Then
-                            sSQL.Append(" , ISNULL(WeeklyRentalCharges.awrc_cur_" & TmpCurMthName & TmpNxtWeekday & "Charge, '0.00') ")
-                            sSQL.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & TmpCurMthName & TmpNxtWeekday & "Charge, '0.00') ")
+                            sSQL.Append(" , ISNULL(WeeklyRentalCharges.awrc_cur_" & TmpCurMthName & TmpCurDayName & "Charge, '0.00') ")
+                            sSQL.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & TmpCurMthName & TmpCurDayName & "Charge, '0.00') ")
                         Else
                             sSQL.Append(" , 0.00, 0.00 ")
                         End If
@@ -266,7 +266,7 @@ Partial Public Class ClsVendors
                             sbCurMonth.Append(" AND mrn_bln_BoothReserved='True' AND mrn_dtm_AbsentDay <> '" & TmpMyear & "'")
                             sbCurMonth.Append(" and mrn_bln_Deleted='False' ")
                             sbCurMonth.Append(" AND mrn_txt_RentalYearMonth<'" & TmpCurMonth & "' ")
-                            sbCurMonth.Append(" AND mrn_bln_Deleted='False' AND mrn_bln_" & WeekdayName(bUni, False, FirstDayOfWeek.Sunday) & " = 'True' ")
+                            sbCurMonth.Append(" AND mrn_bln_Deleted='False' AND mrn_bln_" & WeekdayName(intWeekday, False, FirstDayOfWeek.Sunday) & " = 'True' ")
                             ' Appending '01' to yyyyMM makes a date. Adding MaxReservedMonths and
                             ' keeping yyyy-mm without the dash gives yyyyMM again, so booking
                             ' month 11 with MaxReservedMonths 3 stays listed through month 02 of
@@ -276,25 +276,25 @@ Partial Public Class ClsVendors
                             sbCurMonth.Append(" AND NOT EXISTS (SELECT ohs_txt_BoothNumber FROM OnHoldSpaces WHERE ohs_bln_Rented='False' AND ohs_bln_Deleted='False' AND ohs_dtm_OnHoldDay='" & TmpMyear & "' AND ohs_txt_BoothNumber=ResM.mrn_txt_BoothNumber)")
                             sbCurMonth.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                             sbCurMonth.Append(" ( SELECT cmr_txt_BoothNumber FROM CombinedMonthlyRentals WHERE cmr_txt_BoothNumber = ResM.mrn_txt_BoothNumber ")
-                            sbCurMonth.Append(" AND cmr_bln_" & WeekdayName(bUni, False, FirstDayOfWeek.Sunday) & " = 'True' AND cmr_txt_RentalYearMonth >= replace(convert(varchar(7),dateadd(m," & MaxReservedMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
+                            sbCurMonth.Append(" AND cmr_bln_" & WeekdayName(intWeekday, False, FirstDayOfWeek.Sunday) & " = 'True' AND cmr_txt_RentalYearMonth >= replace(convert(varchar(7),dateadd(m," & MaxReservedMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
                             sbCurMonth.Append(" AND cmr_txt_RentalYearMonth <='" & TmpMrlyDate & "' AND cmr_bln_Deleted='False')")
                             sbCurMonth.Append("AND ResM.mrn_txt_BoothNumber NOT IN ")
                             sbCurMonth.Append("(SELECT wrn_txt_BoothNumber FROM WeeklyRentals WHERE wrn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND wrn_num_DeletionLog = 0")
                             sbCurMonth.Append("AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  >= replace(convert(varchar(7),dateadd(m," & MaxReservedMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','')")
                             sbCurMonth.Append("AND dbo.GetDatetoYM(wrn_dtm_RentalWeekday, 'm', 0)  <='" & TmpCurMonth & "'")
-                            sbCurMonth.Append("AND DatePart(dw,wrn_dtm_RentalWeekDay) = " & bUni & " )")
+                            sbCurMonth.Append("AND DatePart(dw,wrn_dtm_RentalWeekDay) = " & intWeekday & " )")
                             sbCurMonth.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                             sbCurMonth.Append(" (SELECT cwr_txt_BoothNumber FROM CombinedWeeklyRentals WHERE cwr_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND cwr_bln_Deleted='False'")
                             sbCurMonth.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  >= replace(convert(varchar(7),dateadd(m," & MaxReservedMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
                             sbCurMonth.Append(" AND dbo.GetDatetoYM(cwr_dtm_RentalWeekDay, 'd', 0)  <= '" & TmpCurMonth & "'")
-                            sbCurMonth.Append(" AND cwr_bln_" & WeekdayName(bUni, False, FirstDayOfWeek.Sunday) & " = 'True' )")
+                            sbCurMonth.Append(" AND cwr_bln_" & WeekdayName(intWeekday, False, FirstDayOfWeek.Sunday) & " = 'True' )")
                             sbCurMonth.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
                             sbCurMonth.Append(" (SELECT mrn_txt_BoothNumber FROM MonthlyRentals WHERE mrn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND mrn_bln_Deleted='False'")
                             sbCurMonth.Append(" AND mrn_txt_RentalYearMonth >= replace(convert(varchar(7),dateadd(m," & MaxReservedMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
                             sbCurMonth.Append(" AND mrn_txt_RentalYearMonth <='" & TmpCurMonth & "'")
-                            sbCurMonth.Append(" AND mrn_bln_" & WeekdayName(bUni, False, FirstDayOfWeek.Sunday) & " = 'True' ) ")
+                            sbCurMonth.Append(" AND mrn_bln_" & WeekdayName(intWeekday, False, FirstDayOfWeek.Sunday) & " = 'True' ) ")
                             sbCurMonth.Append(" AND ResM.mrn_txt_BoothNumber NOT IN ")
-                            sbCurMonth.Append(" (SELECT drn_txt_BoothNumber FROM DailyRentals WHERE drn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND drn_num_DeletionLog = 0 AND DatePart(dw,drn_dtm_Rentalday)=" & bUni & "")
+                            sbCurMonth.Append(" (SELECT drn_txt_BoothNumber FROM DailyRentals WHERE drn_txt_BoothNumber = ResM.mrn_txt_BoothNumber AND drn_num_DeletionLog = 0 AND DatePart(dw,drn_dtm_Rentalday)=" & intWeekday & "")
                             sbCurMonth.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) >= replace(convert(varchar(7),dateadd(m," & MaxReservedMonths & " ,ResM.mrn_txt_RentalYearMonth+'01'),121),'-','') ")
                             sbCurMonth.Append(" AND dbo.GetDatetoYM(drn_dtm_RentalDay, 'm', 0) <='" & TmpCurMonth & "' AND drn_num_DeletionLog = 0 )")
                             ' The charge column name uses the same month and day abbreviations as
@@ -328,14 +328,14 @@ Partial Public Class ClsVendors
                                         charge = FormatCurrency("0.00", 2, , TriState.True, TriState.True)
                                     End If
                                     total = total + Convert.ToDouble(charge.ToString().Replace("$", ""))
-                                    BoothStatus = BoothStatus & bNum & ": " & bType & ": " & bDesc & ": " & charge & ";"
+                                    strCheckinDetails = strCheckinDetails & bNum & ": " & bType & ": " & bDesc & ": " & charge & ";"
                                 Else
-                                    BoothStatus = BoothStatus & bNum & ": " & bType & ": " & bDesc & ";"
+                                    strCheckinDetails = strCheckinDetails & bNum & ": " & bType & ": " & bDesc & ";"
                                 End If
                             Next
                             If Mkt_VenueId.Equals("2") Or Mkt_VenueId.Equals("7") Or Mkt_VenueId.Equals("12") Then
                                 ' The venue total follows a second "---", after the booth list.
-                                BoothStatus = BoothStatus & "---" & Convert.ToString(FormatCurrency(total, 2, , TriState.True, TriState.True))
+                                strCheckinDetails = strCheckinDetails & "---" & Convert.ToString(FormatCurrency(total, 2, , TriState.True, TriState.True))
                             End If
                         Else
                             ' The balance and name built so far are dropped.
@@ -371,7 +371,7 @@ Partial Public Class ClsVendors
                             cmdTemp.CommandText = sSQL.ToString()
                             objDBNew.GetDataSet(dtstTemp, cmdTemp)
                             If dtstTemp.Tables(0).Rows.Count > 0 Then
-                                BoothStatus = BoothStatus & FormatCurrency(0 - dtstTemp.Tables(0).Rows(0).Item(0).ToString(), 2, , TriState.True, TriState.True) & ":"
+                                strCheckinDetails = strCheckinDetails & FormatCurrency(0 - dtstTemp.Tables(0).Rows(0).Item(0).ToString(), 2, , TriState.True, TriState.True) & ":"
 
                             End If
 
@@ -381,7 +381,7 @@ Partial Public Class ClsVendors
                             If vName = "False" Or vName = String.Empty Then
                                 Return "Invaild Vendor Id"
                             End If
-                            BoothStatus = BoothStatus & vName & "---"
+                            strCheckinDetails = strCheckinDetails & vName & "---"
                             ''============ End Validate Vendor Id ================
 
                             '=====================================================================================Reservation
@@ -401,7 +401,7 @@ Partial Public Class ClsVendors
                                     bNum = dtstTemp.Tables(0).Rows(ctrVal).Item(0).ToString()
                                     bType = dtstTemp.Tables(0).Rows(ctrVal).Item(1).ToString()
                                     bDesc = dtstTemp.Tables(0).Rows(ctrVal).Item(2).ToString()
-                                    BoothStatus = BoothStatus & bNum & ": " & bType & ": " & bDesc & ";"
+                                    strCheckinDetails = strCheckinDetails & bNum & ": " & bType & ": " & bDesc & ";"
                                 Next
                             Else
                                 Return "No Booths Booked"
@@ -424,6 +424,6 @@ Partial Public Class ClsVendors
         Catch ex As Exception
             Return "Try Again"
         End Try
-        Return BoothStatus
+        Return strCheckinDetails
     End Function
 End Class
