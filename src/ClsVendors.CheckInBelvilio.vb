@@ -12,7 +12,6 @@ Partial Public Class ClsVendors
         Dim ds As New DataSet
         Dim cmd As New SqlClient.SqlCommand
         Dim i As Integer = 0
-        Dim argsbCount As Integer
         Dim sbEXPRESULT As New System.Text.StringBuilder
         Dim strCheckinDetails As String = String.Empty
         Dim strVenId As String = String.Empty
@@ -20,15 +19,15 @@ Partial Public Class ClsVendors
         Dim CheckInWd As String = String.Empty
         Dim CheckOutDt As Date
         Dim VendorCondition As String = String.Empty
-        Dim intListLimit As Double = Nothing
+        Dim dblTotalCharges As Double = 0.0
         Dim strRentalCharge As String = String.Empty
         Dim strDateFormat As String = "MM/dd/yyyy"
         Dim strSysparmsqry As String = String.Empty
         Dim dsSys As New DataSet
         Dim strReturnMsg As String = String.Empty
         Dim intMaxReserWeek As Integer
-        Dim intReservedYear As Integer
-        Dim intCombSan As Integer
+        Dim intMaxReservedMonths As Integer
+        Dim intMaxBookingWeeks As Integer
         Dim intColMonthBoothEndDate As Integer
         Dim intMonBoothEndDate As Integer
         Dim strBoothNum As String = String.Empty
@@ -44,21 +43,21 @@ Partial Public Class ClsVendors
         cmd.CommandText = strSysparmsqry
         objDA.GetDataSet(dsSys, cmd)
         If dsSys.Tables(0).Rows.Count > 0 Then
-            strRemarks = IIf(dsSys.Tables(0).Rows(0).Item(2), CStr(1) & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(3), CStr(2) & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(4), CStr(3) & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(5), CStr(4) & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(6), CStr(5) & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(7), CStr(6) & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(8), 7, "")
+            strRemarks = IIf(dsSys.Tables(0).Rows(0).Item(2), 1 & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(3), 2 & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(4), 3 & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(5), 4 & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(6), 5 & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(7), 6 & ",", "") & IIf(dsSys.Tables(0).Rows(0).Item(8), 7, "")
             If dsSys.Tables(0).Rows(0).Item(9).ToString = "" Then
                 intMaxReserWeek = 0
             Else
                 intMaxReserWeek = dsSys.Tables(0).Rows(0).Item(9)
             End If
             If dsSys.Tables(0).Rows(0).Item(10).ToString = "" Then
-                intReservedYear = 0
+                intMaxReservedMonths = 0
             Else
-                intReservedYear = dsSys.Tables(0).Rows(0).Item(10)
+                intMaxReservedMonths = dsSys.Tables(0).Rows(0).Item(10)
             End If
             If dsSys.Tables(0).Rows(0).Item(11).ToString = "" Then
-                intCombSan = 0
+                intMaxBookingWeeks = 0
             Else
-                intCombSan = dsSys.Tables(0).Rows(0).Item(11)
+                intMaxBookingWeeks = dsSys.Tables(0).Rows(0).Item(11)
             End If
             If dsSys.Tables(0).Rows(0).Item(12).ToString = "" Then
                 intEndDayValue = 0
@@ -72,7 +71,7 @@ Partial Public Class ClsVendors
                 GetCheckInDetails_Belvilio = "Today is not a Market Day" : Exit Function
             Else
                 Dim strMarketName As String = ClsGeneral.FetchMarketName()
-                Dim StrDownValue As String
+                Dim StrDayName As String
                 Dim StrMonthName As String
                 Try
                     Select Case OptionToken
@@ -93,14 +92,13 @@ Partial Public Class ClsVendors
                             CheckInDt = Date.Now.Date.ToString("MM/dd/yyyy")
                             CheckOutDt = DateAdd(DateInterval.Day, -Weekday(DateTime.Now, IIf(intEndDayValue = 1, FirstDayOfWeek.Monday, FirstDayOfWeek.Sunday)) + 1, DateTime.Now)
                             CheckInWd = CheckOutDt.ToString("MM/dd/yyyy")
-                            argsbCount = Weekday(DateTime.Now, FirstDayOfWeek.Sunday)
                             'Reserved Customer
                             Dim strBldr As New Text.StringBuilder
                             strBldr.Clear()
                             strBldr.Append(" SELECT BoothRentalDates.brd_txt_BoothNumber, BoothRentalDates.brd_txt_BoothType, RentalType.ren_txt_Description,'RO' as BoothStatus   ")
-                            StrDownValue = Date.Today.ToString("ddd")
+                            StrDayName = Date.Today.ToString("ddd")
                             StrMonthName = Date.Today.ToString("MMM")
-                            strBldr.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & StrMonthName & StrDownValue & "Charge, '0.00') as WeekRentalCharge ")
+                            strBldr.Append(" , ISNULL(WeeklyRentalCharges.wrc_cur_" & StrMonthName & StrDayName & "Charge, '0.00') as WeekRentalCharge ")
                             strBldr.Append(" FROM BoothRentalDates ")
                             strBldr.Append(" INNER JOIN RentalType ON ren_num_RentalTypeId = brd_num_RentalType ")
                             strBldr.Append(" inner join AccountReceipts on arc_seq_AccountReceiptId=brd_num_AccountReceiptId ")
@@ -178,14 +176,14 @@ Partial Public Class ClsVendors
                                         Else
                                             strRentalCharge = FormatCurrency("0.00", 2, TriState.UseDefault, TriState.True, TriState.True)
                                         End If
-                                        intListLimit = intListLimit + Convert.ToDouble(strRentalCharge.ToString.Replace("$", ""))
+                                        dblTotalCharges = dblTotalCharges + Convert.ToDouble(strRentalCharge.ToString.Replace("$", ""))
                                         strCheckinDetails = strCheckinDetails + "" + CStr(strBoothNum) + ": " & CStr(strVenNo) & ": " & CStr(strRemarks) & ": " + CStr(strRentalCharge) + ";"
                                     Else
                                         strCheckinDetails = strCheckinDetails + "" + CStr(strBoothNum) + ": " & CStr(strVenNo) & ": " & CStr(strRemarks) & ": " & CStr(ds.Tables(0).Rows(i).Item(3).ToString) & ": " & CStr(strRCharge) + ";"
                                     End If
                                 Next i
                                 If strMarketName.Contains("Coliseum") Then
-                                    strCheckinDetails = strCheckinDetails + "---" + System.Convert.ToString(FormatCurrency(intListLimit, 2, TriState.UseDefault, TriState.True, TriState.True))
+                                    strCheckinDetails = strCheckinDetails + "---" + System.Convert.ToString(FormatCurrency(dblTotalCharges, 2, TriState.UseDefault, TriState.True, TriState.True))
                                 End If
 
                             Else
@@ -241,7 +239,6 @@ Partial Public Class ClsVendors
                                 CheckInDt = Date.Now.Date.ToString("MM/dd/yyyy")
                                 CheckOutDt = DateAdd(DateInterval.Day, -Weekday(DateTime.Now, IIf(intEndDayValue = 1, FirstDayOfWeek.Monday, FirstDayOfWeek.Sunday)) + 1, DateTime.Now)
                                 CheckInWd = CheckOutDt.ToString("MM/dd/yyyy")
-                                argsbCount = Weekday(DateTime.Now, FirstDayOfWeek.Sunday)
                                 If Not strVenNo.Equals("0") Then
                                     'Regular Checkin data
                                     sbEXPRESULT.Append(" UNION all ")
