@@ -87,7 +87,7 @@ Public Partial Class ClsVendors
         Dim DssetObj As New DataSet
         Dim SqlCommand As New SqlCommand
         Dim strsql As String
-        Dim strNextCheckNumber As String = String.Empty
+        Dim strBalanceDue As String = String.Empty
         Try
 
             strsql = " SELECT Vendors.ven_cur_OnAccount AS BalDue " & _
@@ -99,13 +99,13 @@ Public Partial Class ClsVendors
             Dbfcn.GetDataSet(DssetObj, SqlCommand)
 
             If DssetObj.Tables(0).Rows.Count > 0 Then
-                strNextCheckNumber = DssetObj.Tables(0).Rows(0)(0).ToString
+                strBalanceDue = DssetObj.Tables(0).Rows(0)(0).ToString
             Else
-                strNextCheckNumber = CInt(0)
+                strBalanceDue = "0"
             End If
 
 
-            Return strNextCheckNumber
+            Return strBalanceDue
 
         Catch Excp As Exception
             Throw New Exception(Excp.Message)
@@ -116,7 +116,7 @@ Public Partial Class ClsVendors
 
 
     Public Shared Function GetNextAccRptID() As String
-        Dim strNextAccountReceiptID As String = CInt(0)
+        Dim strNextAccountReceiptID As String = "0"
         Dim Dbfcn As New clsDBFunctions
         Dim DssetObj As New DataSet
         Dim SqlCommand As New SqlCommand
@@ -224,15 +224,15 @@ Public Partial Class ClsVendors
     Public Shared Function GetVendorIdByVendorNameForOutSideBooths(ByVal StrVendorName As String) As Integer
         Dim objdbconn As New clsDBFunctions
         Dim Ds As New DataSet
-        Dim sdSaveCommand As New SqlCommand
+        Dim SqlCommand As New SqlCommand
 
         Dim VendorID As Integer = 0
         Try
 
             Dim strSQL As String = "SELECT ven_seq_VendorId FROM  Vendors WHERE ven_txt_VendorName='" & Replace(StrVendorName, "'", "''") & "'"
             objdbconn.SQLQuery = strSQL
-            sdSaveCommand.CommandText = strSQL
-            objdbconn.GetDataSet(Ds, sdSaveCommand)
+            SqlCommand.CommandText = strSQL
+            objdbconn.GetDataSet(Ds, SqlCommand)
 
             If Ds.Tables(0).Rows.Count > 0 Then
                 VendorID = CInt(Ds.Tables(0).Rows(0)(0).ToString)
