@@ -38,9 +38,9 @@ Public Class ClsVendorNotes
         Dim i As Integer
         Dim strBuilder As New StringBuilder()
         Dim gbytBits() As Byte
-        Dim sizeparam1 As SqlParameter
+        Dim prmPicture As SqlParameter
         Dim MarketID As String
-        sizeparam1 = New SqlParameter
+        prmPicture = New SqlParameter
         MarketID = clsGeneral.FetchMarketID
         Dim strQuery As String
         Dim strResponse As String = String.Empty
@@ -52,9 +52,9 @@ Public Class ClsVendorNotes
                     ' An image that is not valid base64 throws here, before the vendor check, so
                     ' the caller gets "0" even when the vendor ID is also invalid.
                     gbytBits = Convert.FromBase64String(StrImage)
-                    sizeparam1.SqlDbType = SqlDbType.Binary
-                    sizeparam1.ParameterName = "pic"
-                    sizeparam1.Value = gbytBits
+                    prmPicture.SqlDbType = SqlDbType.Binary
+                    prmPicture.ParameterName = "pic"
+                    prmPicture.Value = gbytBits
                 End If
             End If
             strResponse = clsGeneral.ValidateVendorID(VendorID)
@@ -83,10 +83,10 @@ Public Class ClsVendorNotes
                     If MarketID = 7 Then
                         If Trim(StrImage) <> "" Then
                             strQuery = "Update Vendors set ven_txt_LicensePhotoFile=@pic where ven_seq_VendorId=@VendorID"
-                            cmdRetrieve = New SqlCommand(strQuery.ToString)
-                            cmdRetrieve.Parameters.Add(sizeparam1)
+                            cmdRetrieve = New SqlCommand(strQuery)
+                            cmdRetrieve.Parameters.Add(prmPicture)
                             cmdRetrieve.Parameters.AddWithValue("@VendorID", VendorID)
-                            DBCon.SQLQuery = strQuery.ToString()
+                            DBCon.SQLQuery = strQuery
                             DBCon.ExecuteQuery(cmdRetrieve)
                             cmdRetrieve.Parameters.Clear()
                         End If
@@ -196,7 +196,6 @@ Public Class ClsVendorNotes
         Dim cmdRetrieve As New SqlCommand
         Dim ds As New DataSet
         Dim strResult As String = String.Empty
-        Dim ActiveVendors As String = String.Empty
         Dim i As Integer = 0
         Dim VendorID As String = String.Empty
         Dim VendorName As String = String.Empty
@@ -244,8 +243,7 @@ Public Class ClsVendorNotes
                         VendorID = ds.Tables(0).Rows(i).Item(0).ToString
                         VendorName = ds.Tables(0).Rows(i).Item(1).ToString
                         BalanceDue = FormatCurrency((ds.Tables(0).Rows(i).Item(3) * -1), 2, TriState.True, TriState.True, TriState.True)
-                        ActiveVendors = strResult & VendorID & "œ " & VendorName & "œ " & BalanceDue & "æ"
-                        strResult = ActiveVendors
+                        strResult = strResult & VendorID & "œ " & VendorName & "œ " & BalanceDue & "æ"
                     Next
                 Else
                     strResult = "There are no records for Vendors with Balance Due"
@@ -310,10 +308,9 @@ Public Class ClsVendorNotes
 
         Catch ex As Exception
             ' On failure the function returns "0".
-            GetVendorNotes = CStr(0)
+            GetVendorNotes = "0"
 
         End Try
-        GetVendorNotes = GetVendorNotes
     End Function
     ''' <summary>
     ''' Takes a comma-separated list, e.g. "12, 15,20" becomes "12,15,20". Any non-numeric or empty
