@@ -31,22 +31,19 @@ Partial Public Class ClsVendors
         Dim oDBFunctions As New clsDBFunctions
         Dim SQL As String
         Dim iNextSeqId As Int64
-        Dim cmd10 As SqlCommand
+        Dim cmdSave As SqlCommand
         Dim strSQL As New System.Text.StringBuilder
-        cmd10 = New SqlCommand
+        cmdSave = New SqlCommand
         Dim DS1 As New DataSet
-        Dim SQLCommand1 As New SqlCommand
         Dim txtVendorId As String = ""
 
         Dim MarketID As String = clsGeneral.FetchMarketID()
 
         connection.Open()
-        SQLCommand1.Connection = connection
         Dim trans As SqlClient.SqlTransaction
         trans = connection.BeginTransaction
-        SQLCommand1.Transaction = trans
-        cmd10.Connection = connection
-        cmd10.Transaction = trans
+        cmdSave.Connection = connection
+        cmdSave.Transaction = trans
 
         Try
             'Sanitization
@@ -73,7 +70,7 @@ Partial Public Class ClsVendors
                 strSQL.Append(" FROM Vendors WITH (UPDLOCK, HOLDLOCK) ")
 
                 oDBFunctions.SQLQuery = strSQL.ToString
-                oDBFunctions.GetDataSet(DS1, cmd10)
+                oDBFunctions.GetDataSet(DS1, cmdSave)
 
                 If DS1.Tables(0).Rows.Count > 0 AndAlso Not IsDBNull(DS1.Tables(0).Rows(0).Item("MaxID")) Then
                     iNextSeqId = CType(DS1.Tables(0).Rows(0).Item("MaxID"), Long) + 1
@@ -96,8 +93,8 @@ Partial Public Class ClsVendors
                     strSQL.Append("'" & Vendor_DLExp & "','','" & Now.Date & "','Permanent', 0)")
                 End If
                 oDBFunctions.SQLQuery = strSQL.ToString
-                cmd10.CommandText = strSQL.ToString()
-                oDBFunctions.ExecuteQuery(cmd10)
+                cmdSave.CommandText = strSQL.ToString()
+                oDBFunctions.ExecuteQuery(cmdSave)
             Else
                 strSQL.Clear()
                 strSQL.Append(" select ven_seq_VendorId ")
@@ -105,7 +102,7 @@ Partial Public Class ClsVendors
                 strSQL.Append(" WHERE ven_seq_VendorId=" & CLng(Vendor_ID) & " ")
 
                 oDBFunctions.SQLQuery = strSQL.ToString
-                oDBFunctions.GetDataSet(DS1, cmd10)
+                oDBFunctions.GetDataSet(DS1, cmdSave)
                 If DS1.Tables(0).Rows.Count > 0 Then
                     strSQL.Clear()
                     strSQL.Append(" Update Vendors set ven_txt_VendorName='" & Vendor_Name & "', ven_txt_Address1='" & Vendor_Address & "', ")
@@ -117,8 +114,8 @@ Partial Public Class ClsVendors
                     strSQL.Append(" where  ven_seq_VendorId=" & CLng(Vendor_ID) & " ")
 
                     oDBFunctions.SQLQuery = strSQL.ToString
-                    cmd10.CommandText = strSQL.ToString()
-                    oDBFunctions.ExecuteQuery(cmd10)
+                    cmdSave.CommandText = strSQL.ToString()
+                    oDBFunctions.ExecuteQuery(cmdSave)
                 Else
                     strSQL.Clear()
                     strSQL.Append(" INSERT INTO Vendors (ven_seq_VendorId, ven_txt_VendorName, ven_txt_Address1, ")
@@ -135,8 +132,8 @@ Partial Public Class ClsVendors
                         strSQL.Append("'" & Vendor_DLExp & "','','" & Now.Date & "','Permanent',0)")
                     End If
                     oDBFunctions.SQLQuery = strSQL.ToString
-                    cmd10.CommandText = strSQL.ToString()
-                    oDBFunctions.ExecuteQuery(cmd10)
+                    cmdSave.CommandText = strSQL.ToString()
+                    oDBFunctions.ExecuteQuery(cmdSave)
                 End If
             End If
 
@@ -147,7 +144,7 @@ Partial Public Class ClsVendors
                 strSQL.Append(" WHERE zip_txt_ZipCode = '" & Vendor_ZipCode & "'")
 
                 oDBFunctions.SQLQuery = strSQL.ToString
-                oDBFunctions.GetDataSet(DS1, cmd10)
+                oDBFunctions.GetDataSet(DS1, cmdSave)
 
                 If DS1.Tables(0).Rows.Count > 0 Then
                     strSQL.Clear()
@@ -155,16 +152,16 @@ Partial Public Class ClsVendors
                     strSQL.Append(" WHERE zip_txt_ZipCode = '" & Vendor_ZipCode & "'  ")
 
                     oDBFunctions.SQLQuery = strSQL.ToString
-                    cmd10.CommandText = strSQL.ToString()
-                    oDBFunctions.ExecuteQuery(cmd10)
+                    cmdSave.CommandText = strSQL.ToString()
+                    oDBFunctions.ExecuteQuery(cmdSave)
                 Else
                     strSQL.Clear()
                     strSQL.Append(" Insert into Zipcode (zip_txt_ZipCode, zip_txt_City, zip_txt_State, zip_txt_StateCode, zip_num_CountryCode) ")
                     strSQL.Append(" Values ('" & Vendor_ZipCode & "','" & Vendor_City & "','" & stateSplit(1) & "','" & stateSplit(0) & "',1) ")
 
                     oDBFunctions.SQLQuery = strSQL.ToString
-                    cmd10.CommandText = strSQL.ToString()
-                    oDBFunctions.ExecuteQuery(cmd10)
+                    cmdSave.CommandText = strSQL.ToString()
+                    oDBFunctions.ExecuteQuery(cmdSave)
                 End If
             End If
             If Vendor_ID = "" Or Vendor_ID = "0" Then
@@ -177,8 +174,8 @@ Partial Public Class ClsVendors
             strSQL.Append(" WHERE vpr_num_VendorId = " & CLng(txtVendorId) & "  ")
 
             oDBFunctions.SQLQuery = strSQL.ToString
-            cmd10.CommandText = strSQL.ToString()
-            oDBFunctions.ExecuteQuery(cmd10)
+            cmdSave.CommandText = strSQL.ToString()
+            oDBFunctions.ExecuteQuery(cmdSave)
 
             For iCol = 0 To productSplit.Count - 1
                 Dim productCat() As String = (productSplit(iCol) & ":").Split(":")
@@ -188,23 +185,23 @@ Partial Public Class ClsVendors
                 strSQL.Append(" WHERE prd_txt_ProductDescr = '" & productCat(0).Trim() & "' ")
 
                 oDBFunctions.SQLQuery = strSQL.ToString()
-                oDBFunctions.GetDataSet(DS1, cmd10)
+                oDBFunctions.GetDataSet(DS1, cmdSave)
                 If DS1.Tables(0).Rows.Count > 0 Then
                     strSQL.Clear()
                     strSQL.Append(" Update products set prd_num_CategoryId=(select top 1 cat_seq_CategoryId from Categories where cat_txt_CategoryDescr='" & productCat(1).Trim() & "') ")
                     strSQL.Append(" where prd_txt_ProductDescr='" & productCat(0).Trim() & "' ")
 
                     oDBFunctions.SQLQuery = strSQL.ToString
-                    cmd10.CommandText = strSQL.ToString()
-                    oDBFunctions.ExecuteQuery(cmd10)
+                    cmdSave.CommandText = strSQL.ToString()
+                    oDBFunctions.ExecuteQuery(cmdSave)
                 Else
                     strSQL.Clear()
                     strSQL.Append(" Insert into Products (prd_txt_ProductDescr, prd_num_CategoryId) ")
                     strSQL.Append(" values ('" & productCat(0).Trim() & "',(Select top 1 cat_seq_CategoryId from Categories where cat_txt_CategoryDescr='" & productCat(1).Trim() & "')) ")
 
                     oDBFunctions.SQLQuery = strSQL.ToString
-                    cmd10.CommandText = strSQL.ToString()
-                    oDBFunctions.ExecuteQuery(cmd10)
+                    cmdSave.CommandText = strSQL.ToString()
+                    oDBFunctions.ExecuteQuery(cmdSave)
                 End If
 
                 strSQL.Clear()
@@ -224,8 +221,8 @@ Partial Public Class ClsVendors
                     End If
                 End If
                 oDBFunctions.SQLQuery = strSQL.ToString
-                cmd10.CommandText = strSQL.ToString()
-                oDBFunctions.ExecuteQuery(cmd10)
+                cmdSave.CommandText = strSQL.ToString()
+                oDBFunctions.ExecuteQuery(cmdSave)
             Next
 
             If MarketID = 18 Then
@@ -233,20 +230,20 @@ Partial Public Class ClsVendors
                 strSQL.Append(" Delete from VendorDiscountPlans ")
                 strSQL.Append(" WHERE vpl_num_VendorId = " & CLng(txtVendorId) & "  ")
                 oDBFunctions.SQLQuery = strSQL.ToString
-                cmd10.CommandText = strSQL.ToString()
-                oDBFunctions.ExecuteQuery(cmd10)
+                cmdSave.CommandText = strSQL.ToString()
+                oDBFunctions.ExecuteQuery(cmdSave)
 
                 strSQL.Clear()
                 strSQL.Append(" select dpl_seq_Id ")
                 strSQL.Append(" FROM DiscountPlans ")
                 oDBFunctions.SQLQuery = strSQL.ToString
-                oDBFunctions.GetDataSet(DS1, cmd10)
+                oDBFunctions.GetDataSet(DS1, cmdSave)
                 If DS1.Tables(0).Rows.Count > 0 Then
                     For iRow = 0 To DS1.Tables(0).Rows.Count - 1
                         Dim sSql As String = " INSERT INTO VendorDiscountPlans (vpl_num_VendorId,vpl_num_PlanId) " & _
                             " VALUES (" & CLng(txtVendorId) & ",'" & DS1.Tables(0).Rows(iRow).Item(0) & "')"
                         oDBFunctions.SQLQuery = sSql
-                        oDBFunctions.ExecuteQuery(cmd10)
+                        oDBFunctions.ExecuteQuery(cmdSave)
                     Next
                 End If
 
