@@ -88,7 +88,7 @@ Partial Public Class ClsVendors
                             If ds.Tables(0).Rows.Count > 0 Then
                                 strCheckinDetails = strCheckinDetails + FormatCurrency(0 - CDbl(ds.Tables(0).Rows(0).Item(0).ToString), 2, TriState.UseDefault, TriState.True, TriState.True) + ":"
                             End If
-                            strCheckinDetails = strCheckinDetails + "" + CStr(strVenId) + "---"
+                            strCheckinDetails = strCheckinDetails + strVenId + "---"
                             CheckInDt = Date.Now.Date.ToString("MM/dd/yyyy")
                             CheckOutDt = DateAdd(DateInterval.Day, -Weekday(DateTime.Now, IIf(intEndDayValue = 1, FirstDayOfWeek.Monday, FirstDayOfWeek.Sunday)) + 1, DateTime.Now)
                             CheckInWd = CheckOutDt.ToString("MM/dd/yyyy")
@@ -177,9 +177,9 @@ Partial Public Class ClsVendors
                                             strRentalCharge = FormatCurrency("0.00", 2, TriState.UseDefault, TriState.True, TriState.True)
                                         End If
                                         dblTotalCharges = dblTotalCharges + Convert.ToDouble(strRentalCharge.ToString.Replace("$", ""))
-                                        strCheckinDetails = strCheckinDetails + "" + CStr(strBoothNum) + ": " & CStr(strVenNo) & ": " & CStr(strRemarks) & ": " + CStr(strRentalCharge) + ";"
+                                        strCheckinDetails = strCheckinDetails + strBoothNum + ": " & strVenNo & ": " & strRemarks & ": " + strRentalCharge + ";"
                                     Else
-                                        strCheckinDetails = strCheckinDetails + "" + CStr(strBoothNum) + ": " & CStr(strVenNo) & ": " & CStr(strRemarks) & ": " & CStr(ds.Tables(0).Rows(i).Item(3).ToString) & ": " & CStr(strRCharge) + ";"
+                                        strCheckinDetails = strCheckinDetails + strBoothNum + ": " & strVenNo & ": " & strRemarks & ": " & ds.Tables(0).Rows(i).Item(3).ToString & ": " & strRCharge + ";"
                                     End If
                                 Next i
                                 If strMarketName.Contains("Coliseum") Then
@@ -228,7 +228,7 @@ Partial Public Class ClsVendors
                                     If strVenId = "False" Or strVenId = String.Empty Then
                                         GetCheckInDetails_Belvilio = "Invaild Vendor Id" : Exit Function
                                     End If
-                                    strCheckinDetails = strCheckinDetails + "" + CStr(strVenId) + "---"
+                                    strCheckinDetails = strCheckinDetails + strVenId + "---"
                                     sbEXPRESULT.Clear()
                                     sbEXPRESULT.Append(" SELECT BoothRentalDates.brd_txt_BoothNumber, BoothRentalDates.brd_txt_BoothType, RentalType.ren_txt_Description,'B' as BoothStatus, @VendorId as wrn_num_VendorId,'0.00' as WeekRentalCharge  ")
                                     sbEXPRESULT.Append(" FROM BoothRentalDates ")
@@ -289,14 +289,14 @@ Partial Public Class ClsVendors
                                         If strVenId = "False" Or strVenId = String.Empty Then
                                             GetCheckInDetails_Belvilio = "Invaild Vendor Id" : Exit Function
                                         End If
-                                        strCheckinDetails = strCheckinDetails + "" + CStr(strVenId) + "---"
+                                        strCheckinDetails = strCheckinDetails + strVenId + "---"
                                     End If
                                     For i = 0 To ds.Tables(0).Rows.Count - 1
                                         strBoothNum = ds.Tables(0).Rows(i).Item(0).ToString
                                         strVenNo = ds.Tables(0).Rows(i).Item(1).ToString
                                         strRemarks = ds.Tables(0).Rows(i).Item(2).ToString
                                         strRCharge = FormatCurrency(ds.Tables(0).Rows(i).Item(5).ToString, 2, TriState.UseDefault, TriState.True, TriState.True)
-                                        strCheckinDetails = strCheckinDetails + "" + CStr(strBoothNum) + ": " & CStr(strVenNo) & ": " & CStr(strRemarks) & ":  " & CStr(ds.Tables(0).Rows(i).Item(3).ToString) & ": " & CStr(strRCharge) + ";"
+                                        strCheckinDetails = strCheckinDetails + strBoothNum + ": " & strVenNo & ": " & strRemarks & ":  " & ds.Tables(0).Rows(i).Item(3).ToString & ": " & strRCharge + ";"
                                     Next i
 
 
